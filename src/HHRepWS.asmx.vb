@@ -693,7 +693,7 @@ Public Class HHRepWS
         req.DatabaseName = "SolsaVik"
         req.TableName = "TestPerson"
         Dim rset As New gtRecordsetProcessor.gtRecordSet
-        Dim c As New SqlConnection("Server=192.168.9.56;Database=HHReplicationTest;User ID=sa;Password=<password>; timeout=5; pooling=false")
+        Dim c As New SqlConnection(CStr(Application("testDataConnString")))
         c.Open()
         Dim rp As New RecordsetProcessor((Nothing), c)
 
@@ -838,7 +838,7 @@ Public Class HHRepWS
         Dim req As New UploadFileReqInfo()
         Dim res As New UploadFileResInfo()
 
-        Dim fileName As String = "C:\HHRepWS\testClient\testImage.jpg"
+        Dim fileName As String = CStr(Application("uploadFileTestPath"))
         Dim dataIndex As Integer = 0
 
         'Set block size to be sent each time
