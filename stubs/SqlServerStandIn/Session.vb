@@ -363,7 +363,7 @@ Public Class Session
         Execute("CREATE TABLE IF NOT EXISTS __rowversion (v INTEGER NOT NULL); " &
                 "INSERT INTO __rowversion SELECT 0 WHERE NOT EXISTS (SELECT * FROM __rowversion); " &
                 "CREATE TRIGGER [" & table & "_insert_rowversion] AFTER INSERT ON [" & table & "]" & setVersion & "; " &
-                "CREATE TRIGGER [" & table & "_update_rowversion] AFTER UPDATE ON [" & table & "]" & setVersion)
+                "CREATE TRIGGER [" & table & "_update_rowversion] AFTER UPDATE ON [" & table & "] WHEN NEW.[" & column & "] IS OLD.[" & column & "]" & setVersion)
     End Sub
 
     Private Sub AssignFromSelect(statement As String, vars As Dictionary(Of String, Object))
