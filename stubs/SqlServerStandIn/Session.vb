@@ -51,7 +51,6 @@ Public Class Session
                 Send()
             Loop
         Catch ex As IOException
-        Catch ex As EndOfStreamException
         Finally
             CloseDatabase()
             m_Client.Close()
@@ -457,7 +456,8 @@ Public Class Session
         m_Out.Write(CByte(&H81))
         m_Out.Write(CUShort(count))
         For i As Integer = 0 To count - 1
-            kinds(i) = Kind(declared(i), rows.Select(Function(row) row(i)).Where(Function(v) Not IsDBNull(v)).ToList())
+            Dim column As Integer = i
+            kinds(i) = Kind(declared(i), rows.Select(Function(row) row(column)).Where(Function(v) Not IsDBNull(v)).ToList())
             m_Out.Write(If(kinds(i) = "TIMESTAMP", 80, 0))
             m_Out.Write(CUShort(1))
             Select Case kinds(i)
