@@ -96,7 +96,12 @@ Public Module Service
 
     ''' <summary>The newest timestamp among the rows a device holds: where its next GetUpdate starts.</summary>
     Public Function NewestTimestamp(database As String, table As String, organisation As Integer) As ULong
-        Return Rows(GetUpdate(database, table, organisation, 0)).Select(Function(r) ULong.Parse(r.Last())).DefaultIfEmpty(0UL).Max()
+        Dim newest As ULong = 0
+        Do
+            Dim res As XElement = GetUpdate(database, table, organisation, newest)
+            newest = Rows(res).Select(Function(r) ULong.Parse(r.Last())).DefaultIfEmpty(newest).Max()
+            If res.Text("status") = "complete" Then Return newest
+        Loop
     End Function
 
     ''' <summary>Rows of the replication database's log, read from the stand-in's file.</summary>

@@ -28,6 +28,20 @@ Public Class UpdateAndUploadTests
     End Sub
 
     <Fact>
+    Public Sub GetUpdateIsPartialBeyondTheTablesMaxRowsAndTheNextCallGetsTheRest()
+        Dim since As ULong = NewestTimestamp("DemoHHReplication", "Customer", 50)
+        Dim ids As List(Of String) = Enumerable.Range(0, 101).Select(Function(i) NewId()).Distinct().ToList()
+        UploadData("DemoHHReplication", "Customer", "insert", 50, Recordset("CustomerID,Name", "CustomerID", ids.Select(Function(id) {id, "Shop"}).ToArray()))
+
+        Dim first As XElement = GetUpdate("DemoHHReplication", "Customer", 50, since)
+        Assert.Equal("partial", first.Text("status"))
+        Assert.Equal(ids.Take(100), Rows(first).Select(Function(r) r(0)))
+        Dim rest As XElement = GetUpdate("DemoHHReplication", "Customer", 50, ULong.Parse(Rows(first).Last()(3)))
+        Assert.Equal("complete", rest.Text("status"))
+        Assert.Equal(ids.Skip(100), Rows(rest).Select(Function(r) r(0)))
+    End Sub
+
+    <Fact>
     Public Sub GetUpdateGivesRep002ForATableTheDeviceDatabaseDoesNotHold()
         AssertFault(GetUpdate("DemoHHReplication", "NoSuchTable", 50, 0), "Server", "REP002")
     End Sub
@@ -57,15 +71,17 @@ Public Class UpdateAndUploadTests
         Dim a As String = NewId(), b As String = NewId()
         Dim since As ULong = NewestTimestamp("SolsaVik", "TestPerson", 2)
         UploadData("SolsaVik", "TestPerson", "insert", 2, Recordset("PersonID,FirstName", "PersonID", {a, "First"}))
-        Dim res As XElement = UploadData("SolsaVik", "TestPerson", "insert", 2, Recordset("PersonID,FirstName,JobTitle", "PersonID", {a, "Again", "x"}, {b, "Second", Nothing}))
+        Dim res As XElement = UploadData("SolsaVik", "TestPerson", "insert", 2, Recordset("PersonID,FirstName,LastName,JobTitle", "PersonID", {a, "Again", "y", "x"}, {b, "Second", "", Nothing}))
         Assert.Equal("ok", res.Text("ack"))
 
-        Assert.Equal({a, b}, Rows(GetUpdate("SolsaVik", "TestPerson", 2, since)).Select(Function(r) r(0)))
+        Dim stored As List(Of List(Of String)) = Rows(GetUpdate("SolsaVik", "TestPerson", 2, since))
+        Assert.Equal({a, b}, stored.Select(Function(r) r(0)))
+        Assert.Equal({"Second", "", Nothing}, stored(1).Skip(1).Take(3))
         Dim statuses As List(Of String()) = LogRows("Operation = 'insert' AND XmlRowValues LIKE 'PersonID=" & a & ";%'")
         Assert.Single(statuses)
         Assert.Equal("error", statuses(0)(1))
         Assert.Contains("UNIQUE", statuses(0)(2))
-        Assert.Equal("PersonID=" & a & "; FirstName=Again; JobTitle=x", statuses(0)(3))
+        Assert.Equal("PersonID=" & a & "; FirstName=Again; LastName=y; JobTitle=x", statuses(0)(3))
     End Sub
 
     <Fact>
