@@ -46,29 +46,19 @@ Namespace gTicket.DAL
         ''' </summary>
         Public Shared Function ExecuteDataset(ByVal connectionString As String, ByVal spName As String, _
                                               ByVal ParamArray commandParameters() As SqlParameter) As DataSet
-            Using connection As New SqlConnection(connectionString)
-                connection.Open()
-                Using cmd As SqlCommand = CreateCommand(connection, CommandType.StoredProcedure, spName, commandParameters)
-                    Dim ds As New DataSet
-                    Using adapter As New SqlDataAdapter(cmd)
-                        adapter.Fill(ds)
-                    End Using
-                    cmd.Parameters.Clear()
-                    Return ds
-                End Using
-            End Using
+            Return Execute(connectionString, CommandType.StoredProcedure, spName, commandParameters, _
+                           Function(cmd)
+                               Dim ds As New DataSet
+                               Using adapter As New SqlDataAdapter(cmd)
+                                   adapter.Fill(ds)
+                               End Using
+                               Return ds
+                           End Function)
         End Function
 
         Public Shared Function ExecuteScalar(ByVal connectionString As String, ByVal commandType As CommandType, _
                                              ByVal commandText As String, ByVal ParamArray commandParameters() As SqlParameter) As Object
-            Using connection As New SqlConnection(connectionString)
-                connection.Open()
-                Using cmd As SqlCommand = CreateCommand(connection, commandType, commandText, commandParameters)
-                    Dim result As Object = cmd.ExecuteScalar()
-                    cmd.Parameters.Clear()
-                    Return result
-                End Using
-            End Using
+            Return Execute(connectionString, commandType, commandText, commandParameters, Function(cmd) cmd.ExecuteScalar())
         End Function
 
         ''' <summary>
@@ -81,12 +71,21 @@ Namespace gTicket.DAL
 
         Public Shared Function ExecuteNonQuery(ByVal connectionString As String, ByVal commandType As CommandType, _
                                                ByVal commandText As String, ByVal ParamArray commandParameters() As SqlParameter) As Integer
+            Return Execute(connectionString, commandType, commandText, commandParameters, Function(cmd) cmd.ExecuteNonQuery())
+        End Function
+
+        ''' <summary>
+        ''' Runs the command on a connection of its own, closed afterwards; the parameters are freed
+        ''' for the caller to use again.
+        ''' </summary>
+        Private Shared Function Execute(Of T)(ByVal connectionString As String, ByVal commandType As CommandType, ByVal commandText As String, _
+                                              ByVal commandParameters() As SqlParameter, ByVal run As Func(Of SqlCommand, T)) As T
             Using connection As New SqlConnection(connectionString)
                 connection.Open()
                 Using cmd As SqlCommand = CreateCommand(connection, commandType, commandText, commandParameters)
-                    Dim rowsAffected As Integer = cmd.ExecuteNonQuery()
+                    Dim result As T = run(cmd)
                     cmd.Parameters.Clear()
-                    Return rowsAffected
+                    Return result
                 End Using
             End Using
         End Function
