@@ -88,7 +88,7 @@ Namespace gtRecordsetProcessor
                 status.RowValues = String.Join("; ", text)
                 Try
                     Using cmd As New SqlCommand("", m_Connection)
-                        Dim columns As New List(Of String)
+                        Dim columns As New List(Of Integer)
                         Dim where As New List(Of String)
                         For i As Integer = 0 To recordset.ColumnNames.Count - 1
                             Dim name As String = recordset.ColumnNames(i)
@@ -98,18 +98,18 @@ Namespace gtRecordsetProcessor
                                 where.Add("[" & name & "] = @p" & i)
                             ElseIf name.Equals(versionColumn, StringComparison.OrdinalIgnoreCase) Then
                                 where.Add("([" & name & "] IS NULL OR [" & name & "] <= @p" & i & ")")
-                                If Not rowVersions.Contains(name) Then columns.Add(name)
+                                If Not rowVersions.Contains(name) Then columns.Add(i)
                             ElseIf Not rowVersions.Contains(name) Then
-                                columns.Add(name)
+                                columns.Add(i)
                             End If
                         Next
                         If modify Then
                             cmd.CommandText = "UPDATE [" & table & "] SET " & _
-                                String.Join(", ", columns.Select(Function(c) "[" & c & "] = @p" & recordset.ColumnNames.IndexOf(c))) & _
+                                String.Join(", ", columns.Select(Function(c) "[" & recordset.ColumnNames(c) & "] = @p" & c)) & _
                                 " WHERE " & String.Join(" AND ", where)
                         Else
-                            cmd.CommandText = "INSERT INTO [" & table & "] (" & String.Join(", ", columns.Select(Function(c) "[" & c & "]")) & _
-                                ") VALUES (" & String.Join(", ", columns.Select(Function(c) "@p" & recordset.ColumnNames.IndexOf(c))) & ")"
+                            cmd.CommandText = "INSERT INTO [" & table & "] (" & String.Join(", ", columns.Select(Function(c) "[" & recordset.ColumnNames(c) & "]")) & _
+                                ") VALUES (" & String.Join(", ", columns.Select(Function(c) "@p" & c)) & ")"
                         End If
                         If cmd.ExecuteNonQuery() > 0 Then
                             status.Status = If(modify, "modified", "inserted")
