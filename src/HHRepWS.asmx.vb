@@ -32,6 +32,7 @@ Public Class HHRepWS
 
     Private logString As String = Nothing
     Private tw As TextWriter
+    Private Shared ReadOnly logLock As New Object
 
     Public repEnabled As Boolean
 
@@ -1083,11 +1084,14 @@ Public Class HHRepWS
         If debugOn Then
             Call BuildLogString("---------------------", writeTimeStamp)
 
-            tw = New StreamWriter(HHRepWSlogFileName, True)
-            tw = TextWriter.Synchronized(tw)
-            tw.WriteLine(logString)
-            tw.Close()
-            tw = Nothing
+            SyncLock logLock
+                tw = New StreamWriter(HHRepWSlogFileName, True)
+                tw = TextWriter.Synchronized(tw)
+                Using tw
+                    tw.WriteLine(logString)
+                End Using
+                tw = Nothing
+            End SyncLock
         End If
 
     End Sub

@@ -42,6 +42,16 @@ Public Class UpdateAndUploadTests
     End Sub
 
     <Fact>
+    Public Sub GetUpdateAnswersDevicesThatCallAtTheSameTime()
+        Dim answers(49) As String
+        Dim threads As List(Of Threading.Thread) = Enumerable.Range(0, answers.Length).Select(Function(i) New Threading.Thread(
+            Sub() answers(i) = GetUpdate("DemoHHReplication", "Customer", 50, 0).Name.LocalName)).ToList()
+        threads.ForEach(Sub(t) t.Start())
+        threads.ForEach(Sub(t) t.Join())
+        Assert.All(answers, Sub(a) Assert.Equal("GetUpdateResponse", a))
+    End Sub
+
+    <Fact>
     Public Sub GetUpdateGivesRep002ForATableTheDeviceDatabaseDoesNotHold()
         AssertFault(GetUpdate("DemoHHReplication", "NoSuchTable", 50, 0), "Server", "REP002")
     End Sub
