@@ -128,6 +128,7 @@ Public Class HHRepWS
             ' 1.1Added cleaning up the input parameter objects
 
             parameters = Nothing
+            If reader IsNot Nothing Then reader.Close()
 
         End Try
 
@@ -138,7 +139,7 @@ Public Class HHRepWS
                 Dim eachScriptLine As String
                 Do
                     eachScriptLine = readFile.ReadLine
-                    res.Schema.Add(eachScriptLine)
+                    If eachScriptLine IsNot Nothing Then res.Schema.Add(eachScriptLine)
                 Loop Until eachScriptLine Is Nothing
                 readFile.Close()
             Catch soapEx As SoapException

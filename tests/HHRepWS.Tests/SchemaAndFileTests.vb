@@ -19,7 +19,8 @@ Public Class SchemaAndFileTests
         Dim older As XElement = GetSchema("1.0")
         Assert.Equal("ok", older.Text("status"))
         Assert.Equal("7", older.Text("deviceDatabaseID"))
-        Assert.Equal("ALTER TABLE Customer ADD COLUMN Phone TEXT;", older.Descendants().First(Function(e) e.Name.LocalName = "String").Value)
+        Assert.Equal({"ALTER TABLE Customer ADD COLUMN Phone TEXT;", "UPDATE DatabaseVersion SET Version = '1.1';"},
+                     older.Descendants().Where(Function(e) e.Name.LocalName = "String").Select(Function(e) e.Value))
 
         Dim current As XElement = GetSchema("1.1")
         Assert.Equal("ok", current.Text("status"))
