@@ -590,8 +590,9 @@ Public Class HHRepWS
         Dim connS As String
         Dim c As SqlClient.SqlConnection
         Try
-            connS = uploadDataConnString
-            connS = connS.Replace("{DatabaseName}", objRequest.DatabaseName)
+            Dim builder As New SqlClient.SqlConnectionStringBuilder(uploadDataConnString)
+            builder.InitialCatalog = builder.InitialCatalog.Replace("{DatabaseName}", objRequest.DatabaseName)
+            connS = builder.ConnectionString
             c = New SqlClient.SqlConnection(connS)
             c.Open()
         Catch soapEx As SoapException
@@ -619,6 +620,7 @@ Public Class HHRepWS
         If objRequest.Recordset.RowList.Count = 0 Then
 
             res.Ack = "no rows to upload"
+            c.Close()
 
         Else
 
@@ -712,6 +714,8 @@ Public Class HHRepWS
 
             rset = rp.CreateRecordset(sql, "PersonID")
         Catch ex As Exception
+            c.Close()
+            Throw
         End Try
 
         c.Close()
