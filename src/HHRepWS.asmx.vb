@@ -862,7 +862,7 @@ Public Class HHRepWS
             fs = New FileStream(fileName, FileMode.Open,
             FileAccess.Read)
         Catch ex As Exception
-            fs.Close()
+            Throw
         End Try
 
         ' ******** Upload file in blocks ********
@@ -883,7 +883,7 @@ Public Class HHRepWS
                 req.Offset = dataIndex
                 req.OrganisationID = 2
 
-                If bytesRead < blockSize Then
+                If dataIndex + bytesRead >= fileSize Then
                     req.Status = "complete"
                 Else
                     req.Status = "partial"
