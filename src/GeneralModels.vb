@@ -144,7 +144,7 @@ End Class
 ''' GetUpdateReqInfo field rather than inheriting, so any change to one class must be copied to the
 ''' other.
 ''' </summary>
-<XmlRootAttribute(ElementName:="GetFilteredUpdateReqInfo", DataType:="GetFilteredUpdateReqInfo")>
+<XmlRootAttribute(ElementName:="GetFilteredUpdateReqInfo")>
 Public Class GetFilteredUpdateReqInfo
     Protected _tableName As String
     Protected _operation As String
