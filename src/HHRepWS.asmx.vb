@@ -43,7 +43,7 @@ Public Class HHRepWS
         writeTimeStamp = CBool(Application("writeTimeStamp"))
         debugOn = CBool(Application("debugOn"))
         uploadDataConnString = CStr(Application("uploadDataConnString"))
-        recordsetRowCount = CInt(CStr(Application("recordsetRowCount")))
+        recordsetRowCount = CInt(Application("recordsetRowCount"))
         uploadFilePath = CStr(Application("uploadFilePath"))
         tempFilePath = CStr(Application("tempFilePath"))
         recordAllUploadRecords = CBool(Application("recordAllUploadData"))
@@ -615,7 +615,7 @@ Public Class HHRepWS
 
         'Create response object
         Dim res As New UploadTicketResInfo
-        Dim rsProcessor As New RecordsetProcessor((Nothing), c)
+        Dim rsProcessor As New RecordsetProcessor(Nothing, c)
 
         If objRequest.Recordset.RowList.Count = 0 Then
 
@@ -699,7 +699,7 @@ Public Class HHRepWS
         Dim rset As New gtRecordsetProcessor.gtRecordSet
         Dim c As New SqlConnection(CStr(Application("testDataConnString")))
         c.Open()
-        Dim rp As New RecordsetProcessor((Nothing), c)
+        Dim rp As New RecordsetProcessor(Nothing, c)
 
         Try
 
