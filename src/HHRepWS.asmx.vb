@@ -204,10 +204,7 @@ Public Class HHRepWS
         req.DatabaseName = "DemoHHReplication"
         req.OrganisationID = 50
 
-        Dim res As New GetSchemaResInfo
-        res = GetSchema(req)
-
-        Return res
+        Return GetSchema(req)
 
     End Function
 
@@ -537,10 +534,7 @@ Public Class HHRepWS
         req.TableVersion = str_TableVersion
         req.OrganisationID = int_OrganisationID
 
-        Dim res As New GetUpdateResInfo
-        res = GetUpdate(req)
-
-        Return res
+        Return GetUpdate(req)
 
     End Function
 
@@ -564,10 +558,7 @@ Public Class HHRepWS
         req.OrganisationID = int_OrganisationID
         req.FilterID = filterId
 
-        Dim res As New GetUpdateResInfo
-        res = GetFilteredUpdate(req)
-
-        Return res
+        Return GetFilteredUpdate(req)
 
     End Function
 
@@ -724,10 +715,7 @@ Public Class HHRepWS
         req.OrganisationID = int_OrganisationID
         req.Operation = str_Operation
 
-        Dim res As New UploadTicketResInfo
-        res = UploadData(req)
-
-        Return res
+        Return UploadData(req)
 
     End Function
 
