@@ -2,7 +2,7 @@ Imports System.Xml.Serialization
 
 ''' <summary>
 ''' The XmlRoot and XmlElement names form the wire contract with the devices and are matched
-''' case-sensitively. C# or VB property names can change freely, but these strings cannot.
+''' case-sensitively. The property names can change freely, but these strings cannot.
 ''' </summary>
 <XmlRoot("GetSchemaReqInfo")>
 Public Class GetSchemaReqInfo
