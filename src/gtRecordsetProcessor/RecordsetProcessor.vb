@@ -96,11 +96,9 @@ Namespace gtRecordsetProcessor
                             cmd.Parameters.AddWithValue("@p" & i, value)
                             If modify AndAlso keys.Contains(name, StringComparer.OrdinalIgnoreCase) Then
                                 where.Add("[" & name & "] = @p" & i)
-                            ElseIf name.Equals(versionColumn, StringComparison.OrdinalIgnoreCase) Then
-                                where.Add("([" & name & "] IS NULL OR [" & name & "] <= @p" & i & ")")
+                            Else
+                                If name.Equals(versionColumn, StringComparison.OrdinalIgnoreCase) Then where.Add("([" & name & "] IS NULL OR [" & name & "] <= @p" & i & ")")
                                 If Not rowVersions.Contains(name) Then columns.Add(i)
-                            ElseIf Not rowVersions.Contains(name) Then
-                                columns.Add(i)
                             End If
                         Next
                         If modify Then
